@@ -102,7 +102,7 @@ Public Class Site
 
     Public Function Shown(buttonID As String) As Boolean
         Dim button As String = Tag(buttonID)
-        Return button <> "" AndAlso Not button.Contains("disabled=") AndAlso Not button.Contains("display:none")
+        Return button <> "" AndAlso Not button.Contains(" disabled=""disabled""") AndAlso Not button.Contains("display:none")
     End Function
 
     Public Function DocumentQuery() As String
