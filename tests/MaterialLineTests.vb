@@ -34,6 +34,7 @@ Public Class MaterialLineTests
         site.Open("Inventory/PrefinishDocument.aspx" & site.Url.Query & "&selMaterial=1&MaterialCode=M001")
         Assert.Equal("M001", site.Fields()("txtCode"))
         Assert.Equal("Flour", site.Text("lbMaterialName"))
+        Assert.Equal("1.00", site.Fields()("txtAmount"))
         Assert.Equal("kg", site.Selected("ddlUnit"))
         Assert.True(site.Shown("btnSaveMaterial"))
     End Sub
