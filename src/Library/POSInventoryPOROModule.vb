@@ -5,7 +5,6 @@ Namespace POSInventoryPOROModule
 
     Public Class DocDetail_Data
         Public DocDetailID As Integer
-        Public MaterialID As Integer
         Public MaterialCode As String
         Public MaterialName As String
         Public Amount As Decimal
@@ -56,7 +55,6 @@ Namespace POSInventoryPOROModule
 
     Public Class MaterialTransferAndCurrentAmount_Data
         Public MaterialID As Integer
-        Public MaterialName As String
         Public TransferAmount As Decimal
         Public CurrentAmount As Decimal
     End Class
@@ -191,11 +189,11 @@ Namespace POSInventoryPOROModule
                 .DocumentInventoryID = row("InventoryID"), .DocumentDate = row("DocumentDate"), .DocumentRefNumber = row("DocumentRefNumber"), .DocumentNote = row("DocumentNote"),
                 .InsertStaffID = row("InsertStaffID"), .UpdateStaffID = row("UpdateStaffID"), .ApproveDocStaffID = row("ApproveStaffID"), .CancelStaffID = row("CancelStaffID")}
             If Not IsDBNull(row("DueDate")) Then header.DueDate = row("DueDate")
-            For Each line As DataRow In objDB.List("SELECT d.DocDetailID, d.MaterialID, m.MaterialCode, m.MaterialName, d.Amount, d.UnitID, u.UnitName FROM docdetail d " &
+            For Each line As DataRow In objDB.List("SELECT d.DocDetailID, m.MaterialCode, m.MaterialName, d.Amount, d.UnitID, u.UnitName FROM docdetail d " &
                                                    "JOIN material m ON m.MaterialID = d.MaterialID JOIN unit u ON u.UnitID = d.UnitID " &
                                                    "WHERE d.DocumentID = @p0 AND d.ShopID = @p1 ORDER BY d.DocDetailID", objCnn, documentID, shopID).Rows
                 header.DocDetailList.Add(New DocDetail_Data With {
-                    .DocDetailID = line("DocDetailID"), .MaterialID = line("MaterialID"), .MaterialCode = line("MaterialCode"), .MaterialName = line("MaterialName"),
+                    .DocDetailID = line("DocDetailID"), .MaterialCode = line("MaterialCode"), .MaterialName = line("MaterialName"),
                     .Amount = line("Amount"), .UnitID = line("UnitID"), .UnitName = line("UnitName")})
             Next
             Return True
@@ -303,7 +301,7 @@ Namespace POSInventoryPOROModule
                 resultText = "Choose a material and one of its units."
                 Return Nothing
             End If
-            Return New DocDetail_Data With {.MaterialID = materialID, .MaterialCode = table.Rows(0)("MaterialCode"), .MaterialName = table.Rows(0)("MaterialName"),
+            Return New DocDetail_Data With {.MaterialCode = table.Rows(0)("MaterialCode"), .MaterialName = table.Rows(0)("MaterialName"),
                                             .Amount = amount, .UnitID = unitID, .UnitName = table.Rows(0)("UnitName")}
         End Function
 
@@ -316,12 +314,12 @@ Namespace POSInventoryPOROModule
         ' the list gets each material's amount on the document and in stock.
         Public Function PrefinishDocument_CheckMaterialInStockEnoughForReduceMaterialForCreatePrefinishDocument(ByVal docData As PrefinishDocument_Data, ByRef listMaterial As List(Of MaterialTransferAndCurrentAmount_Data)) As Boolean
             Dim enough As Boolean = True
-            For Each row As DataRow In objDB.List("SELECT m.MaterialID, m.MaterialName, SUM(d.Amount * mu.UnitRatio) AS TransferAmount, IFNULL(s.Amount, 0) AS CurrentAmount FROM docdetail d " &
-                                                  "JOIN material m ON m.MaterialID = d.MaterialID JOIN materialunit mu ON mu.MaterialID = d.MaterialID AND mu.UnitID = d.UnitID " &
+            For Each row As DataRow In objDB.List("SELECT d.MaterialID, SUM(d.Amount * mu.UnitRatio) AS TransferAmount, IFNULL(s.Amount, 0) AS CurrentAmount FROM docdetail d " &
+                                                  "JOIN materialunit mu ON mu.MaterialID = d.MaterialID AND mu.UnitID = d.UnitID " &
                                                   "LEFT JOIN stock s ON s.MaterialID = d.MaterialID AND s.InventoryID = @p2 " &
-                                                  "WHERE d.DocumentID = @p0 AND d.ShopID = @p1 GROUP BY m.MaterialID, m.MaterialName, s.Amount ORDER BY m.MaterialID", objCnn,
+                                                  "WHERE d.DocumentID = @p0 AND d.ShopID = @p1 GROUP BY d.MaterialID, s.Amount ORDER BY d.MaterialID", objCnn,
                                                   docData.PrefinishDocument.DocumentID, docData.PrefinishDocument.DocumentShopID, docData.PrefinishDocument.DocumentInventoryID).Rows
-                Dim material As New MaterialTransferAndCurrentAmount_Data With {.MaterialID = row("MaterialID"), .MaterialName = row("MaterialName"), .TransferAmount = row("TransferAmount"), .CurrentAmount = row("CurrentAmount")}
+                Dim material As New MaterialTransferAndCurrentAmount_Data With {.MaterialID = row("MaterialID"), .TransferAmount = row("TransferAmount"), .CurrentAmount = row("CurrentAmount")}
                 listMaterial.Add(material)
                 If material.CurrentAmount < material.TransferAmount Then enough = False
             Next
