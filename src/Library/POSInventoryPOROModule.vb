@@ -109,17 +109,19 @@ Namespace POSInventoryPOROModule
 
         ' The inventories that a staff role works in.
         Public Function ListInventoryName(ByVal staffRoleID As Integer, ByVal documentTypeID As Integer, ByRef listInventory As List(Of ListInventory_Data), ByRef resultText As String) As Boolean
-            Return InventoryList(listInventory, "SELECT i.InventoryID, i.InventoryName FROM inventory i JOIN staffroleinventory r ON r.InventoryID = i.InventoryID WHERE r.StaffRoleID = @p0 ORDER BY i.InventoryID", staffRoleID)
+            Dim shops As New List(Of ClsWebInventory.Shop_Data)
+            ClsWebInventory.Shops.InventoryDefault(objDB, objCnn, staffRoleID, shops, resultText)
+            Return InventoryList(listInventory, shops)
         End Function
 
         ' The inventories that a document made in one inventory may name beside it: all the others.
         Public Function ListInventoryViewForSelectInventory(ByVal fromInventoryID As Integer, ByVal documentTypeID As Integer, ByRef listInventory As List(Of ListInventory_Data), ByRef resultText As String) As Boolean
-            Return InventoryList(listInventory, "SELECT InventoryID, InventoryName FROM inventory WHERE InventoryID <> @p0 ORDER BY InventoryID", fromInventoryID)
+            Return InventoryList(listInventory, ClsWebInventory.Shops.GetToInventoryView(objDB, objCnn, fromInventoryID, 0))
         End Function
 
-        Private Function InventoryList(ByVal listInventory As List(Of ListInventory_Data), ByVal sql As String, ByVal ParamArray values() As Object) As Boolean
-            For Each row As DataRow In objDB.List(sql, objCnn, values).Rows
-                listInventory.Add(New ListInventory_Data With {.InventoryID = row("InventoryID"), .InventoryName = row("InventoryName")})
+        Private Shared Function InventoryList(ByVal listInventory As List(Of ListInventory_Data), ByVal shops As List(Of ClsWebInventory.Shop_Data)) As Boolean
+            For Each shop As ClsWebInventory.Shop_Data In shops
+                listInventory.Add(New ListInventory_Data With {.InventoryID = shop.ProductLevelID, .InventoryName = shop.ProductLevelName})
             Next
             Return listInventory.Count > 0
         End Function
