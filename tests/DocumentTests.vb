@@ -19,11 +19,12 @@ Public Class DocumentTests
     Public Sub SaveKeepsTheReferenceAndNoteAndMakesTheDocumentWorking()
         Dim site As Site = Site.SignIn(1, 1, 1)
         site.PostBack("btnCreateDocument")
-        site.PostBack("btnSave", "txtInvoice=REF-12", "txtNote=Dough for Monday")
+        site.PostBack("btnSave", "txtInvoice=REF-12", "txtNote=Dough for Monday", "RdoDocs_DdlDay=31", "RdoDocs_DdlMonth=11")
         Assert.Contains("Action=2&", site.Url.Query)
         Assert.Equal("Working", site.Text("lbDocumentStatus"))
         Assert.Equal("REF-12", site.Fields()("txtInvoice"))
         Assert.Equal("Dough for Monday", site.Fields()("txtNote"))
+        Assert.Equal("30", site.Fields()("RdoDocs_DdlDay"))
         Assert.Contains("Updated by: </span><span>Mali  Srisuk", site.Page)
         Assert.DoesNotContain("display:none", site.Tag("trEdit"))
     End Sub

@@ -45,6 +45,10 @@ Public Class MaterialLineTests
         site.PostBack("txtCode", "txtCode=M001")
         site.PostBack("btnSaveMaterial", "txtAmount=1250.5", "ddlUnit=2")
         Assert.Equal({"M001 Flour 1,250.50 g"}, site.Lines())
+        site.PostBack("txtCode", "txtCode=M005")
+        Assert.Equal("Salt &amp; Pepper", site.Text("lbMaterialName"))
+        site.PostBack("btnSaveMaterial")
+        Assert.Equal({"M001 Flour 1,250.50 g", "M005 Salt &amp; Pepper 1.00 kg"}, site.Lines())
     End Sub
 
     <Fact>

@@ -15,12 +15,13 @@ INSERT INTO documenttypename VALUES
   (17, 1, 'Request Document'), (17, 2, 'เอกสารขอเบิกสินค้า');
 
 INSERT INTO unit VALUES (1, 'kg'), (2, 'g'), (3, 'piece'), (4, 'tray'), (5, 'litre');
-INSERT INTO material VALUES (1, 'M001', 'Flour'), (2, 'M002', 'Sugar'), (3, 'M003', 'Egg'), (4, 'M004', 'Milk');
+INSERT INTO material VALUES (1, 'M001', 'Flour'), (2, 'M002', 'Sugar'), (3, 'M003', 'Egg'), (4, 'M004', 'Milk'), (5, 'M005', 'Salt & Pepper');
 INSERT INTO materialunit VALUES
   (1, 1, 1, 1, 30), (1, 2, 0.001, 0, 0.03),
   (2, 1, 1, 1, 25),
   (3, 3, 1, 1, 4), (3, 4, 30, 0, 110),
-  (4, 5, 1, 1, 45);
+  (4, 5, 1, 1, 45),
+  (5, 1, 1, 1, 60);
 INSERT INTO stock VALUES (1, 1, 50), (1, 2, 20), (1, 3, 300), (1, 4, 10), (2, 1, 5);
 
 -- Request document RQ00001 of the head office, approved, with two lines.

@@ -440,13 +440,13 @@ Partial Class Inventory_PrefinishDocument
                                                objDocData.PrefinishDocument.DocDetailList(i2).DocDetailID & _
                                                "&DocumentID=" & Me.hdfDocumentID.Value & _
                                                "&DocumentShopID=" & Me.hdfDocumentShopID.Value & Me.pms_url & _
-                                               """>" & objDocData.PrefinishDocument.DocDetailList(i2).MaterialCode & "</a></td>")
+                                               """>" & Server.HtmlEncode(objDocData.PrefinishDocument.DocDetailList(i2).MaterialCode) & "</a></td>")
                         Else
-                            showDataTr1.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(i2).MaterialCode & "</td>")
+                            showDataTr1.Append("<td style=""text-align:left;"">" & Server.HtmlEncode(objDocData.PrefinishDocument.DocDetailList(i2).MaterialCode) & "</td>")
                         End If
-                        showDataTr1.Append(" <td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(i2).MaterialName & "</td>")
+                        showDataTr1.Append(" <td style=""text-align:left;"">" & Server.HtmlEncode(objDocData.PrefinishDocument.DocDetailList(i2).MaterialName) & "</td>")
                         showDataTr1.Append("<td style=""text-align:center;"">" & objDocData.PrefinishDocument.DocDetailList(i2).Amount.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC) & "</td>")
-                        showDataTr1.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(i2).UnitName & "</td>")
+                        showDataTr1.Append("<td style=""text-align:left;"">" & Server.HtmlEncode(objDocData.PrefinishDocument.DocDetailList(i2).UnitName) & "</td>")
                         showDataTr1.Append("<td></td>")
                         showDataTr1.Append("</tr>")
                     Else ' add shows tableD "EDIT"
@@ -465,13 +465,13 @@ Partial Class Inventory_PrefinishDocument
                                                objDocData.PrefinishDocument.DocDetailList(i2).DocDetailID & _
                                                "&DocumentID=" & Me.hdfDocumentID.Value & _
                                                "&DocumentShopID=" & Me.hdfDocumentShopID.Value & Me.pms_url & _
-                                               """>" & objDocData.PrefinishDocument.DocDetailList(i2).MaterialCode & "</a></td>")
+                                               """>" & Server.HtmlEncode(objDocData.PrefinishDocument.DocDetailList(i2).MaterialCode) & "</a></td>")
                         Else
-                            showDataTr2.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(i2).MaterialCode & "</td>")
+                            showDataTr2.Append("<td style=""text-align:left;"">" & Server.HtmlEncode(objDocData.PrefinishDocument.DocDetailList(i2).MaterialCode) & "</td>")
                         End If
-                        showDataTr2.Append(" <td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(i2).MaterialName & "</td>")
+                        showDataTr2.Append(" <td style=""text-align:left;"">" & Server.HtmlEncode(objDocData.PrefinishDocument.DocDetailList(i2).MaterialName) & "</td>")
                         showDataTr2.Append("<td style=""text-align:center;"">" & objDocData.PrefinishDocument.DocDetailList(i2).Amount.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC) & "</td>")
-                        showDataTr2.Append("<td style=""text-align:left;"">" & objDocData.PrefinishDocument.DocDetailList(i2).UnitName & "</td>")
+                        showDataTr2.Append("<td style=""text-align:left;"">" & Server.HtmlEncode(objDocData.PrefinishDocument.DocDetailList(i2).UnitName) & "</td>")
                         showDataTr2.Append("<td></td>")
                         showDataTr2.Append("</tr>")
                     End If
@@ -522,7 +522,7 @@ Partial Class Inventory_PrefinishDocument
                 Me.btnSaveMaterial.Disabled = False
                 Me.txtCode.Text = searchMaterialCode
                 Me.txtAmount.Text = itemPrice.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC)
-                Me.lbMaterialName.Text = listMaterialInfo(0).MaterialName
+                Me.lbMaterialName.Text = Server.HtmlEncode(listMaterialInfo(0).MaterialName)
                 Me.lbMaterialName.ForeColor = System.Drawing.Color.Black
                 ' get value for report display
                 Call UnitName(docData, FocusControl.Price, editDocDetailID, listMaterialInfo(0).MaterialID, unitID, Request.QueryString("DocumentShopID"))
@@ -548,7 +548,7 @@ Partial Class Inventory_PrefinishDocument
                 If listMaterialInfo.Count > 0 Then
                     Me.btnSaveMaterial.Disabled = False
                     Me.txtCode.Text = Request.QueryString("MaterialCode")
-                    Me.lbMaterialName.Text = listMaterialInfo(0).MaterialName
+                    Me.lbMaterialName.Text = Server.HtmlEncode(listMaterialInfo(0).MaterialName)
                     Me.lbMaterialName.ForeColor = System.Drawing.Color.Black
                     Me.txtAmount.Text = listMaterialInfo(0).AddAmount.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC)
                     'get value for report display
@@ -949,7 +949,7 @@ Partial Class Inventory_PrefinishDocument
                 Dim listMaterialInfo As List(Of ListMaterialDetail_Data) = SearchMaterialByCodeAndName(docData, Me.txtCode.Text, reVal)
                 If listMaterialInfo.Count > 0 Then
                     Me.btnSaveMaterial.Disabled = False
-                    Me.lbMaterialName.Text = listMaterialInfo(0).MaterialName
+                    Me.lbMaterialName.Text = Server.HtmlEncode(listMaterialInfo(0).MaterialName)
                     Me.lbMaterialName.ForeColor = System.Drawing.Color.Black
                     Me.txtAmount.Text = listMaterialInfo(0).AddAmount.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC)
                     ' get value for report display
@@ -1001,7 +1001,7 @@ Partial Class Inventory_PrefinishDocument
                 Dim listMaterialInfo As List(Of ListMaterialDetail_Data) = SearchMaterialByCodeAndName(docData, searchCode, reVal)
                 If listMaterialInfo.Count > 0 Then
                     Me.btnSaveMaterial.Disabled = False
-                    Me.lbMaterialName.Text = listMaterialInfo(0).MaterialName
+                    Me.lbMaterialName.Text = Server.HtmlEncode(listMaterialInfo(0).MaterialName)
                     Me.lbMaterialName.ForeColor = System.Drawing.Color.Black
                     Me.txtAmount.Text = amount.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC)
                     ' get value for report display
@@ -1113,7 +1113,7 @@ Partial Class Inventory_PrefinishDocument
         Dim reText As String = ""
 
         If (isResult = True) Then
-            reText = objSTaff.StaffFirstName & "  " & objSTaff.StaffLastName
+            reText = Server.HtmlEncode(objSTaff.StaffFirstName & "  " & objSTaff.StaffLastName)
         Else
             reText = ""
         End If
@@ -1165,7 +1165,7 @@ Partial Class Inventory_PrefinishDocument
                                  ByVal DocumentDate As Date, ByVal note As String, _
                                  ByVal invoiceNo As String, ByVal DueDate As Date, _
                                  ByRef resultText As String) As Boolean
-        If objInv.PrefinishDocument_SaveDocumentDataIntoDB(docData, inventoryID, DocumentDate, note, invoiceNo, resultText) Then
+        If objInv.PrefinishDocument_SaveDocumentDataIntoDB(docData, inventoryID, DocumentDate, note, invoiceNo, DueDate, resultText) Then
             Me.hdfDocumentID.Value = docData.PrefinishDocument.DocumentID
             Me.hdfDocumentShopID.Value = docData.PrefinishDocument.DocumentShopID
             Return True
@@ -1272,7 +1272,7 @@ Partial Class Inventory_PrefinishDocument
 
     Protected Sub btnCreateDocument_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnCreateDocument.ServerClick
         Dim reVal As String = ""
-        Dim documentDate As New DateTime(RdoDocs_DdlYear.SelectedValue, RdoDocs_DdlMonth.SelectedValue, RdoDocs_DdlDay.SelectedValue) ' convert date for create document
+        Dim documentDate As New DateTime(RdoDocs_DdlYear.SelectedValue, RdoDocs_DdlMonth.SelectedValue, Math.Min(CInt(RdoDocs_DdlDay.SelectedValue), DateTime.DaysInMonth(RdoDocs_DdlYear.SelectedValue, RdoDocs_DdlMonth.SelectedValue))) ' convert date for create document
         Dim isResult As Boolean = CreateNewDocument(reVal, documentDate)
 
         If isResult = True Then
@@ -1290,7 +1290,7 @@ Partial Class Inventory_PrefinishDocument
     Protected Sub btnSave_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnSave.ServerClick
         Dim reVal As String = ""
         Dim DueDate As DateTime
-        Dim DocumentDate As New DateTime(RdoDocs_DdlYear.SelectedValue, RdoDocs_DdlMonth.SelectedValue, RdoDocs_DdlDay.SelectedValue) ' convert date for create document
+        Dim DocumentDate As New DateTime(RdoDocs_DdlYear.SelectedValue, RdoDocs_DdlMonth.SelectedValue, Math.Min(CInt(RdoDocs_DdlDay.SelectedValue), DateTime.DaysInMonth(RdoDocs_DdlYear.SelectedValue, RdoDocs_DdlMonth.SelectedValue))) ' convert date for create document
         Dim docId As Integer = 0
         Dim shopId As Integer = 0
 
@@ -1304,7 +1304,7 @@ Partial Class Inventory_PrefinishDocument
         If LoadNewDocument(shopId, docId, 0, 0, reVal) = True Then
 
             If RdoDues_DdlDay.SelectedValue > -1 And RdoDues_DdlMonth.SelectedValue > -1 And RdoDues_DdlYear.SelectedValue > -1 Then
-                DueDate = New DateTime(RdoDues_DdlYear.SelectedValue, RdoDues_DdlMonth.SelectedValue, RdoDues_DdlDay.SelectedValue)
+                DueDate = New DateTime(RdoDues_DdlYear.SelectedValue, RdoDues_DdlMonth.SelectedValue, Math.Min(CInt(RdoDues_DdlDay.SelectedValue), DateTime.DaysInMonth(RdoDues_DdlYear.SelectedValue, RdoDues_DdlMonth.SelectedValue)))
             End If
 
             Dim isResult As Boolean = SaveDocument(Me.ddlInv.SelectedValue, Me.ddlToInv.SelectedValue, DocumentDate, Me.txtNote.Text.Replace("'", "").Replace("=", ""), Me.txtInvoice.Text.Replace("'", "").Replace("=", ""), DueDate, reVal)
@@ -1387,6 +1387,7 @@ Partial Class Inventory_PrefinishDocument
             End If
 
         Catch ex As Exception
+            Me.msgResponse.Text = ex.Message
             Exit Sub
         End Try
     End Sub

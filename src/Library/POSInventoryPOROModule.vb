@@ -202,9 +202,9 @@ Namespace POSInventoryPOROModule
         End Function
 
         ' Stores the header's fields; a new document becomes working (1).
-        Public Function PrefinishDocument_SaveDocumentDataIntoDB(ByVal docData As PrefinishDocument_Data, ByVal documentInventoryID As Integer, ByVal documentDate As Date, ByVal note As String, ByVal invoiceNo As String, ByRef resultText As String) As Boolean
-            Return ChangeDocument(docData.PrefinishDocument, "InventoryID = @p2, DocumentDate = @p3, DocumentNote = @p4, DocumentRefNumber = @p5, UpdateStaffID = @p6, UpdateDate = NOW(), DocumentStatus = 1",
-                                  "DocumentStatus IN (0, 1)", resultText, documentInventoryID, documentDate.Date, note, invoiceNo, staffID)
+        Public Function PrefinishDocument_SaveDocumentDataIntoDB(ByVal docData As PrefinishDocument_Data, ByVal documentInventoryID As Integer, ByVal documentDate As Date, ByVal note As String, ByVal invoiceNo As String, ByVal dueDate As Date, ByRef resultText As String) As Boolean
+            Return ChangeDocument(docData.PrefinishDocument, "InventoryID = @p2, DocumentDate = @p3, DocumentNote = @p4, DocumentRefNumber = @p5, UpdateStaffID = @p6, UpdateDate = NOW(), DocumentStatus = 1, DueDate = @p7",
+                                  "DocumentStatus IN (0, 1)", resultText, documentInventoryID, documentDate.Date, note, invoiceNo, staffID, If(dueDate = Nothing, DBNull.Value, CObj(dueDate.Date)))
         End Function
 
         ' A document dated after today can't be approved yet.
