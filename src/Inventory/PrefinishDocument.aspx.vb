@@ -1270,9 +1270,14 @@ Partial Class Inventory_PrefinishDocument
 
 #Region "Handles Current Web Page Events"
 
+    ' The date that the year, month and day lists give; a day past the month's end is its last day.
+    Private Function ListDate(ByVal ddlYear As DropDownList, ByVal ddlMonth As DropDownList, ByVal ddlDay As DropDownList) As DateTime
+        Return New DateTime(ddlYear.SelectedValue, ddlMonth.SelectedValue, Math.Min(CInt(ddlDay.SelectedValue), DateTime.DaysInMonth(ddlYear.SelectedValue, ddlMonth.SelectedValue)))
+    End Function
+
     Protected Sub btnCreateDocument_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnCreateDocument.ServerClick
         Dim reVal As String = ""
-        Dim documentDate As New DateTime(RdoDocs_DdlYear.SelectedValue, RdoDocs_DdlMonth.SelectedValue, Math.Min(CInt(RdoDocs_DdlDay.SelectedValue), DateTime.DaysInMonth(RdoDocs_DdlYear.SelectedValue, RdoDocs_DdlMonth.SelectedValue))) ' convert date for create document
+        Dim documentDate As DateTime = ListDate(RdoDocs_DdlYear, RdoDocs_DdlMonth, RdoDocs_DdlDay) ' convert date for create document
         Dim isResult As Boolean = CreateNewDocument(reVal, documentDate)
 
         If isResult = True Then
@@ -1290,7 +1295,7 @@ Partial Class Inventory_PrefinishDocument
     Protected Sub btnSave_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnSave.ServerClick
         Dim reVal As String = ""
         Dim DueDate As DateTime
-        Dim DocumentDate As New DateTime(RdoDocs_DdlYear.SelectedValue, RdoDocs_DdlMonth.SelectedValue, Math.Min(CInt(RdoDocs_DdlDay.SelectedValue), DateTime.DaysInMonth(RdoDocs_DdlYear.SelectedValue, RdoDocs_DdlMonth.SelectedValue))) ' convert date for create document
+        Dim DocumentDate As DateTime = ListDate(RdoDocs_DdlYear, RdoDocs_DdlMonth, RdoDocs_DdlDay) ' convert date for create document
         Dim docId As Integer = 0
         Dim shopId As Integer = 0
 
@@ -1304,7 +1309,7 @@ Partial Class Inventory_PrefinishDocument
         If LoadNewDocument(shopId, docId, 0, 0, reVal) = True Then
 
             If RdoDues_DdlDay.SelectedValue > -1 And RdoDues_DdlMonth.SelectedValue > -1 And RdoDues_DdlYear.SelectedValue > -1 Then
-                DueDate = New DateTime(RdoDues_DdlYear.SelectedValue, RdoDues_DdlMonth.SelectedValue, Math.Min(CInt(RdoDues_DdlDay.SelectedValue), DateTime.DaysInMonth(RdoDues_DdlYear.SelectedValue, RdoDues_DdlMonth.SelectedValue)))
+                DueDate = ListDate(RdoDues_DdlYear, RdoDues_DdlMonth, RdoDues_DdlDay)
             End If
 
             Dim isResult As Boolean = SaveDocument(Me.ddlInv.SelectedValue, Me.ddlToInv.SelectedValue, DocumentDate, Me.txtNote.Text.Replace("'", "").Replace("=", ""), Me.txtInvoice.Text.Replace("'", "").Replace("=", ""), DueDate, reVal)
