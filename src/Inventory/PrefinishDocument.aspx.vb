@@ -238,7 +238,6 @@ Partial Class Inventory_PrefinishDocument
 
     Public Sub SetLanguage()
         Try
-            Dim id As Integer = 0
             Dim fileName As String = "Language02.xml"
             Dim sFilePath As String = Request.PhysicalApplicationPath
             sFilePath &= "\Resources\"
@@ -300,14 +299,10 @@ Partial Class Inventory_PrefinishDocument
     End Sub
 
     Public Sub ShowReport(ByVal objDocData As POSInventoryPOROModule.PrefinishDocument_Data, ByVal actionBy As FocusControl)
-        Dim StatusApp As String = ""
-        Dim StaffApp As String = ""
-        Dim stockType As String = ""
         Dim No As Integer = 0
         Dim editOrAdd As Integer = 0
         Dim editDocDetailID As Integer = 0
         Dim styleRow As String = ""
-        Dim popUp As String = ""
         Dim isFindEditMode As Boolean = False
         Dim reVal As String = ""
         Dim searchMaterialCode As String = ""
@@ -889,8 +884,6 @@ Partial Class Inventory_PrefinishDocument
 
     Public Sub UnitName(ByVal docData As PrefinishDocument_Data, ByVal actionby As FocusControl, ByVal editDocDetailID As Integer, ByVal materialID As Integer, ByVal selUnitID As Integer, ByVal ShopID As Integer)
         Dim listMaterialUnit As New List(Of POSInventoryPOROModule.MaterialUnitForDocDetail_Data)
-        Dim isResult As String = ""
-        Dim errormessageResult As String = ""
         Me.ddlUnit.Items.Clear()
         Dim selectedUnitId As Integer = 0
         Dim defaultPrice As Decimal = 0
@@ -1365,9 +1358,6 @@ Partial Class Inventory_PrefinishDocument
         Try
             Dim reVal As String = ""
             Dim amount As Decimal = 0
-            Dim addPrice As Decimal = 0
-            Dim discount As Decimal = 0
-            Dim VAT As Decimal = 0
             Dim isFound As Boolean
             If IsNumeric(Me.txtAmount.Text) Then amount = Me.txtAmount.Text
 
@@ -1428,7 +1418,6 @@ Partial Class Inventory_PrefinishDocument
             AllowTranferWhenNoMaterialInStock = 2
         End Try
 
-        Dim dtMaterialInStock As List(Of MaterialTransferAndCurrentAmount_Data) = New List(Of MaterialTransferAndCurrentAmount_Data)
         If LoadNewDocument(shopId, docId, 0, 0, reVal) = True Then
             Dim isResult As Boolean = ApproveDocument(docData, reVal)
             If (isResult = False) Then
@@ -1509,7 +1498,6 @@ Partial Class Inventory_PrefinishDocument
 
     Protected Sub btnPrint_ServerClick(sender As Object, e As EventArgs) Handles btnPrint.ServerClick
         Dim popUpWindow As String = ""
-        Dim PrintPrefinishDocument As Integer = 1
 
         popUpWindow = "window.open('Report/CRReportTransferDocument.aspx?viewRPT=1" & _
                       "&DocumentID=" & Me.hdfDocumentID.Value & _
