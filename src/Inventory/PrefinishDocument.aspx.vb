@@ -576,7 +576,6 @@ Partial Class Inventory_PrefinishDocument
                 End Select
             End If
         End If
-        Exit Sub
     End Sub
 
     Public Sub ShowYear(ByVal selYear As Integer)
@@ -1204,12 +1203,6 @@ Partial Class Inventory_PrefinishDocument
             newDocumentDate = docData.PrefinishDocument.DocumentDate
             Return False
         Else
-            If (docData.PrefinishDocument.DocumentDate = newDocumentDate) Then ' found document
-                newDocumentDate = docData.PrefinishDocument.DocumentDate
-            Else
-                newDocumentDate = newDocumentDate
-            End If
-
             Return True
         End If
     End Function
