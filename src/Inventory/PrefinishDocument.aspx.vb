@@ -418,7 +418,7 @@ Partial Class Inventory_PrefinishDocument
                     hdfIndexList.Value = i2
 
                 Else
-                    If (editOrAdd > -1) Then ' Edit shows table "ADDD"
+                    If (editOrAdd > -1) Then ' lines above the one being edited
                         If No = 0 Then
                             showDataTr1.Append("<tr class=""row1""" & styleRow & ">")
                             No = 1
@@ -444,7 +444,7 @@ Partial Class Inventory_PrefinishDocument
                         showDataTr1.Append("<td style=""text-align:left;"">" & Server.HtmlEncode(objDocData.PrefinishDocument.DocDetailList(i2).UnitName) & "</td>")
                         showDataTr1.Append("<td></td>")
                         showDataTr1.Append("</tr>")
-                    Else ' add shows tableD "EDIT"
+                    Else ' lines below the one being edited
                         If No = 0 Then
                             showDataTr2.Append("<tr class=""row1""" & styleRow & ">")
                             No = 1
@@ -505,8 +505,8 @@ Partial Class Inventory_PrefinishDocument
             trEdit.Style.Add("display", "none")
         End If
 
-        Me.tr1.Text = showDataTr1.ToString ' added material in dataset
-        Me.tr2.Text = showDataTr2.ToString ' pool
+        Me.tr1.Text = showDataTr1.ToString ' lines above the entry row
+        Me.tr2.Text = showDataTr2.ToString ' lines below the entry row
         Me.ft.Text = showDataFooter.ToString
 
         If isFindEditMode = True Then
@@ -519,7 +519,7 @@ Partial Class Inventory_PrefinishDocument
                 Me.txtAmount.Text = itemPrice.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC)
                 Me.lbMaterialName.Text = Server.HtmlEncode(listMaterialInfo(0).MaterialName)
                 Me.lbMaterialName.ForeColor = System.Drawing.Color.Black
-                ' get value for report display
+                ' fill the unit list
                 Call UnitName(docData, FocusControl.Price, editDocDetailID, listMaterialInfo(0).MaterialID, unitID, Request.QueryString("DocumentShopID"))
             End If
 
@@ -546,7 +546,7 @@ Partial Class Inventory_PrefinishDocument
                     Me.lbMaterialName.Text = Server.HtmlEncode(listMaterialInfo(0).MaterialName)
                     Me.lbMaterialName.ForeColor = System.Drawing.Color.Black
                     Me.txtAmount.Text = listMaterialInfo(0).AddAmount.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC)
-                    'get value for report display
+                    ' fill the unit list
                     Call UnitName(docData, FocusControl.Code, editDocDetailID, listMaterialInfo(0).MaterialID, -1, Request.QueryString("DocumentShopID"))
                     If IsNumeric(Me.txtAmount.Text) Then
                         itemPrice = Me.txtAmount.Text
@@ -557,7 +557,7 @@ Partial Class Inventory_PrefinishDocument
                     Me.lbMaterialName.ForeColor = System.Drawing.Color.Red
                     Me.txtAmount.Text = Zero.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC)
                     Me.txtCode.Focus()
-                    'get value for report display
+                    ' fill the unit list
                     Call UnitName(docData, FocusControl.Code, -1, 0, -1, Request.QueryString("DocumentShopID"))
                 End If
 
@@ -813,7 +813,7 @@ Partial Class Inventory_PrefinishDocument
                 Me.btnPrint.Style.Add("display", "none")
 
             Case -1
-                ' check staff will transfer
+                ' check staff may create a document
                 If objInv.StaffCanPODocument = True Then
                     Me.btnCreateDocument.Disabled = False
                 Else
@@ -944,7 +944,7 @@ Partial Class Inventory_PrefinishDocument
                     Me.lbMaterialName.Text = Server.HtmlEncode(listMaterialInfo(0).MaterialName)
                     Me.lbMaterialName.ForeColor = System.Drawing.Color.Black
                     Me.txtAmount.Text = listMaterialInfo(0).AddAmount.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC)
-                    ' get value for report display
+                    ' fill the unit list
                     Call UnitName(docData, FocusControl.Code, -1, listMaterialInfo(0).MaterialID, -1, Request.QueryString("DocumentShopID"))
 
                     If IsNumeric(Me.txtAmount.Text) Then
@@ -956,7 +956,7 @@ Partial Class Inventory_PrefinishDocument
                     Me.lbMaterialName.ForeColor = System.Drawing.Color.Red
                     Me.txtAmount.Text = Zero.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC)
                     Me.txtCode.Focus()
-                    ' get value for report display
+                    ' fill the unit list
                     Call UnitName(docData, FocusControl.Code, -1, 0, -1, Request.QueryString("DocumentShopID"))
                 End If
             End If
@@ -996,7 +996,7 @@ Partial Class Inventory_PrefinishDocument
                     Me.lbMaterialName.Text = Server.HtmlEncode(listMaterialInfo(0).MaterialName)
                     Me.lbMaterialName.ForeColor = System.Drawing.Color.Black
                     Me.txtAmount.Text = amount.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC)
-                    ' get value for report display
+                    ' fill the unit list
                     Call UnitName(docData, focusControls, -1, listMaterialInfo(0).MaterialID, Me.ddlUnit.SelectedValue, Request.QueryString("DocumentShopID"))
 
                     If IsNumeric(Me.txtAmount.Text) Then
@@ -1007,7 +1007,7 @@ Partial Class Inventory_PrefinishDocument
                     Me.lbMaterialName.Text = "No Data"
                     Me.lbMaterialName.ForeColor = System.Drawing.Color.Red
                     Me.txtAmount.Text = Zero.ToString(Me.formatObject.MaterialQtyFormat, Me.InvC)
-                    ' get value for report display
+                    ' fill the unit list
                     Call UnitName(docData, focusControls, -1, 0, Me.ddlUnit.SelectedValue, Request.QueryString("DocumentShopID"))
                 End If
 
